@@ -206,6 +206,11 @@ Module MainModule
     Private count As Integer = 1
     Public ArrayListRequestQueue As New ArrayList
 
+    Sub Main()
+        ObjMDI = New MDIParent
+        Application.Run(ObjMDI)
+    End Sub
+
     Sub Connect()
         ' A ConnectionString cannot be changed while the connection is open, so all three are
         ' closed first to let Connect run again.

@@ -1,0 +1,3 @@
+Public Class MDIParent
+
+End Class
