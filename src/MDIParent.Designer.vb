@@ -22,6 +22,7 @@ Partial Class MDIParent
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
+        Me.components = New System.ComponentModel.Container()
         Me.cmdinbox = New System.Windows.Forms.Button()
         Me.lblin = New System.Windows.Forms.Label()
         Me.cmdoutbox = New System.Windows.Forms.Button()
@@ -33,6 +34,7 @@ Partial Class MDIParent
         Me.cmdschedule = New System.Windows.Forms.Button()
         Me.cmdAutoReplyEntry = New System.Windows.Forms.Button()
         Me.lblAutoReply = New System.Windows.Forms.Label()
+        Me.tmrRefresh = New System.Windows.Forms.Timer(Me.components)
         Me.SuspendLayout()
         '
         'cmdinbox
@@ -134,6 +136,11 @@ Partial Class MDIParent
         Me.lblAutoReply.TabIndex = 10
         Me.lblAutoReply.Text = "Today"
         '
+        'tmrRefresh
+        '
+        Me.tmrRefresh.Enabled = True
+        Me.tmrRefresh.Interval = 5000
+        '
         'MDIParent
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
@@ -168,5 +175,6 @@ Partial Class MDIParent
     Friend WithEvents cmdschedule As System.Windows.Forms.Button
     Friend WithEvents cmdAutoReplyEntry As System.Windows.Forms.Button
     Friend WithEvents lblAutoReply As System.Windows.Forms.Label
+    Friend WithEvents tmrRefresh As System.Windows.Forms.Timer
 
 End Class

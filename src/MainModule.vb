@@ -207,6 +207,7 @@ Module MainModule
     Public ArrayListRequestQueue As New ArrayList
 
     Sub Main()
+        Connect()
         ObjMDI = New MDIParent
         Application.Run(ObjMDI)
     End Sub
