@@ -161,6 +161,7 @@ Module MainModule
     Public QueueFlag As Boolean
 
     Public QueueHttpMessage As Boolean
+    Public HttpPort As Integer
     Public thr_process As Thread
 
     Public thrSchedule As Thread
@@ -208,8 +209,35 @@ Module MainModule
 
     Sub Main()
         Connect()
+        StartHttpApi()
         ObjMDI = New MDIParent
         Application.Run(ObjMDI)
+    End Sub
+
+    ' Serves the HTTP API on HttpPort and, in queue mode, starts the thread that submits the queued requests.
+    Sub StartHttpApi()
+        Dim server As New RedCorona.Net.HttpServer(HttpPort, New MyHandler)
+        If QueueHttpMessage Then
+            QueueFlag = True
+            thrProcessQ = New Thread(AddressOf ProcessQueue)
+            thrProcessQ.IsBackground = True
+            thrProcessQ.Start()
+        End If
+    End Sub
+
+    ' Takes the requests of ArrayListRequestQueue in turn while QueueFlag is set, and submits each through
+    ' MyHandler's direct mode.
+    Sub ProcessQueue()
+        Dim handler As New MyHandler
+        While QueueFlag
+            If ArrayListRequestQueue.Count > 0 Then
+                Dim request As RedCorona.Net.HttpRequest = ArrayListRequestQueue(0)
+                ArrayListRequestQueue.RemoveAt(0)
+                handler.Process(Nothing, request, New RedCorona.Net.HttpResponse)
+            Else
+                Thread.Sleep(100)
+            End If
+        End While
     End Sub
 
     Sub Connect()
@@ -257,6 +285,19 @@ Module MainModule
                 If dr1("chkauto").ToString <> Nothing Then
                     AutoStart = dr1("chkauto")
                 End If
+                QueueHttpMessage = dr1("QueueHttpMessage")
+                ThruInternet = dr1("ThruInternet")
+                URL = dr1("URL").ToString
+                UName = dr1("UName").ToString
+                PWord = dr1("PWord").ToString
+                ResponseAnswer = dr1("ResponseAnswer").ToString
+                webTimeout = dr1("webTimeout")
+                MobileRequest = dr1("MobileRequest")
+                MobileFormat = dr1("MobileFormat").ToString
+                CountryCodes = dr1("CountryCodes").ToString
+                PhoneLen = dr1("PhoneLen").ToString
+                ChkPrependCode = dr1("ChkPrependCode")
+                HttpPort = dr1("HttpPort")
             End If
             dr1.Close()
         End If

@@ -18,7 +18,8 @@ Public Class MyHandler
                 response.Content = ""
             Else
 
-                If QueueHttpMessage = True Then
+                ' The queue thread submits what queue mode put into ArrayListRequestQueue through the direct mode below.
+                If QueueHttpMessage = True AndAlso Threading.Thread.CurrentThread IsNot thrProcessQ Then
                     Dim GrName, uname, upass As String
                     Dim cmd111, cmdgroup As SqlClient.SqlCommand
                     Dim drp111, drpgroup As SqlClient.SqlDataReader
@@ -216,7 +217,7 @@ Public Class MyHandler
                                             If ThruInternet = True Then
 
                                                 Dim j As Integer
-                                                j = Math.Ceiling(tel / MobileRequest)
+                                                j = Math.Ceiling(d / MobileRequest)
                                                 If Scheme = 0 Then
                                                     If msg1.Length <= 160 Then
                                                         a2 = a2 + 1
@@ -300,7 +301,7 @@ Public Class MyHandler
                                                     mnum = mnum + "," + ar(i)
                                                 End If
                                                 If oocount = j Then
-                                                    If a2 >= tel Then
+                                                    If i = d - 1 Then
                                                         MakeWebRequest(mnum, msg1)
                                                     End If
                                                 Else

@@ -1,7 +1,10 @@
 -- The program's tables, in the column order that its positional INSERTs and GetValue(n) calls need.
 -- T-SQL that SQL Server takes; the SQL Server stand-in in stubs/SqlServer runs it on a new SQLite file.
-create table settings1 (chkauto bit);
-insert into settings1 (chkauto) values (0);
+create table settings1 (chkauto bit, QueueHttpMessage bit, ThruInternet bit, URL nvarchar(1000), UName nvarchar(100),
+    PWord nvarchar(100), ResponseAnswer nvarchar(100), webTimeout int, MobileRequest int, MobileFormat nvarchar(20),
+    CountryCodes nvarchar(10), PhoneLen nvarchar(10), ChkPrependCode bit, HttpPort int);
+-- The HTTP API on port 8080, the gateway and queue mode off, a gateway timeout of 30000 ms and 100 numbers a request.
+insert into settings1 values (0, 0, 0, '', '', '', '', 30000, 100, '', '91', '10', 0, 8080);
 
 create table UserManagement (UserName nvarchar(50), UPassword nvarchar(50), Validity datetime, Credit int,
     CheckActive bit, Priority nvarchar(20), Channel nvarchar(20));

@@ -42,12 +42,14 @@ Friend Module Database
         Return port
     End Function
 
+    ' The tests' own statements go on con2, which the program opens and leaves to them, so that they never
+    ' share a connection with the handler's threads.
     Sub Exec(ByVal sql As String)
-        Dim cmd As New SqlCommand(sql, con)
+        Dim cmd As New SqlCommand(sql, con2)
         cmd.ExecuteNonQuery()
     End Sub
 
     Function Scalar(ByVal sql As String) As Object
-        Return New SqlCommand(sql, con).ExecuteScalar()
+        Return New SqlCommand(sql, con2).ExecuteScalar()
     End Function
 End Module
