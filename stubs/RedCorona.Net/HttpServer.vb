@@ -28,7 +28,8 @@ Namespace RedCorona.Net
                 Using client As TcpClient = listener.AcceptTcpClient()
                     Try
                         Answer(client.GetStream())
-                    Catch ex As IOException
+                    Catch ex As Exception
+                        ' The client went away, or the handler failed: the connection is closed unanswered.
                     End Try
                 End Using
             End While
