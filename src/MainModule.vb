@@ -308,8 +308,6 @@ Module MainModule
         SNo = New String(CType("2", String))
         FNo = New String(CType("2", String))
         AAno = New String(CType("2", String))
-
-        AutoStart = False
     End Sub
 
     Function Rep(ByVal s As String) As String
@@ -701,9 +699,10 @@ Module MainModule
                     com1.ExecuteNonQuery()
                     trans.Commit()
                 Catch ex As Exception
-                    ' The error is swallowed after the rollback, so the caller gets no sign that
-                    ' the message was not queued.
-                    trans.Rollback()
+                    ' The insert is rolled back and the error goes on to the caller. A transaction
+                    ' that never began, or has already ended, has nothing to roll back.
+                    If trans IsNot Nothing AndAlso trans.Connection IsNot Nothing Then trans.Rollback()
+                    Throw
                 End Try
             End SyncLock
         End If

@@ -568,7 +568,8 @@ Public Class MyHandler
                                                     End If
                                                 End If
                                             Catch ex As Exception
-
+                                                ' Nothing was queued or charged: the error reply goes out instead of success.
+                                                Throw
                                             End Try
                                         End If
 
@@ -581,12 +582,12 @@ Public Class MyHandler
                                     Cmd.ExecuteNonQuery()
                                     response.Content = "Submitted Successfully..."
                                 End If
-
-                                Dr.Close()
                             Else
                                 response.Content = "InActive User"
                             End If
+                            Dr.Close()
                         Else
+                            Dr.Close()
                             Cmd = New SqlClient.SqlCommand("select * from UserManagement where UserName=@uname and UPassword=@upass", con)
                             Cmd.Parameters.AddWithValue("@uname", If(uname, ""))
                             Cmd.Parameters.AddWithValue("@upass", If(upass, ""))

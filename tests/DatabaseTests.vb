@@ -8,9 +8,11 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub ConnectOpensTheThreeConnectionsFromConSettings()
+    Public Sub ConnectOpensTheThreeConnectionsFromConSettingsAndReadsTheSettings()
+        Exec("update settings1 set chkauto = 1")
         con.Close()
         Connect()
+        Assert.True(AutoStart)
         Assert.Equal(ConnectionState.Open, con.State)
         Assert.Equal(ConnectionState.Open, con1.State)
         Assert.Equal(ConnectionState.Open, con2.State)

@@ -60,6 +60,13 @@ Public Class HttpApiTests
         Assert.Equal("Group message submitted successfully.", Submit("?username=demo&password=secret&group=friends&message=Hi"))
         Assert.Equal(2L, Scalar("select count(*) from Outbox where mobileno in ('111', '222') and status = 'Pending'"))
         Assert.Equal(2L, Scalar("select count(*) from Outbox"))
+        ' A contact that can't be queued gives the error reply, not success.
+        Exec("alter table Outbox rename to OutboxAway")
+        Try
+            Assert.Equal("", Submit("?username=demo&password=secret&group=friends&message=Hi"))
+        Finally
+            Exec("alter table OutboxAway rename to Outbox")
+        End Try
     End Sub
 
     ' A gateway of the test's own: it keeps each URL asked for and answers with the next of its replies.
