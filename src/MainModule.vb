@@ -304,10 +304,10 @@ Module MainModule
 
         ' New String over a Char conversion yields a distinct instance rather than the interned
         ' literal. This matters because GNo is used as a SyncLock object.
-        GNo = New String(CType("2", String))
-        SNo = New String(CType("2", String))
-        FNo = New String(CType("2", String))
-        AAno = New String(CType("2", String))
+        GNo = New String("2")
+        SNo = New String("2")
+        FNo = New String("2")
+        AAno = New String("2")
     End Sub
 
     Function Rep(ByVal s As String) As String
@@ -463,9 +463,9 @@ Module MainModule
 
     Sub MakeWebRequest(ByVal mobstr As String, ByVal message As String)
         Dim ResLine, strarr(200) As String
-        Dim i, anono As Integer
+        Dim i, autono As Integer
         Dim newURL As String
-        anono = -1
+        autono = -1
 
         ' An empty number list sends nothing and writes no row.
         If Not mobstr = "" Then
@@ -522,17 +522,17 @@ Module MainModule
                     If mobstr.Contains(",") Then
                         strarr = mobstr.Split(",")
                         For i = 0 To UBound(strarr)
-                            anono = FindNextANo("notsend")
+                            autono = FindNextANo("notsend")
                             ' The invariant culture keeps the timestamp month-first whatever the
                             ' Windows locale, matching the style 101 comparison in RefreshCaption.
-                            com = New SqlCommand("insert into notsend values (" & anono & ",@mobile,@message,'" & Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','Web','Web') ", con)
+                            com = New SqlCommand("insert into notsend values (" & autono & ",@mobile,@message,'" & Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','Web','Web') ", con)
                             com.Parameters.AddWithValue("@mobile", strarr(i))
                             com.Parameters.AddWithValue("@message", message)
                             com.ExecuteNonQuery()
                         Next
                     Else
-                        anono = FindNextANo("notsend")
-                        com = New SqlCommand("insert into notsend values (" & anono & ",@mobile,@message,'" & Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','Web','Web') ", con)
+                        autono = FindNextANo("notsend")
+                        com = New SqlCommand("insert into notsend values (" & autono & ",@mobile,@message,'" & Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','Web','Web') ", con)
                         com.Parameters.AddWithValue("@mobile", mobstr)
                         com.Parameters.AddWithValue("@message", message)
                         com.ExecuteNonQuery()
@@ -541,15 +541,15 @@ Module MainModule
                     If mobstr.Contains(",") Then
                         strarr = mobstr.Split(",")
                         For i = 0 To UBound(strarr)
-                            anono = FindNextANo("sent")
-                            com = New SqlCommand("insert into sent values (" & anono & ",@mobile,@message,'" & Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','Web','Web') ", con)
+                            autono = FindNextANo("sent")
+                            com = New SqlCommand("insert into sent values (" & autono & ",@mobile,@message,'" & Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','Web','Web') ", con)
                             com.Parameters.AddWithValue("@mobile", strarr(i))
                             com.Parameters.AddWithValue("@message", message)
                             com.ExecuteNonQuery()
                         Next
                     Else
-                        anono = FindNextANo("sent")
-                        com = New SqlCommand("insert into sent values (" & anono & ",@mobile,@message,'" & Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','Web','Web') ", con)
+                        autono = FindNextANo("sent")
+                        com = New SqlCommand("insert into sent values (" & autono & ",@mobile,@message,'" & Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','Web','Web') ", con)
                         com.Parameters.AddWithValue("@mobile", mobstr)
                         com.Parameters.AddWithValue("@message", message)
                         com.ExecuteNonQuery()
@@ -561,15 +561,15 @@ Module MainModule
                 If mobstr.Contains(",") Then
                     strarr = mobstr.Split(",")
                     For i = 0 To UBound(strarr)
-                        anono = FindNextANo("notsend")
-                        com = New SqlCommand("insert into notsend values (" & anono & ",@mobile,@message,'" & Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','Web','Web') ", con)
+                        autono = FindNextANo("notsend")
+                        com = New SqlCommand("insert into notsend values (" & autono & ",@mobile,@message,'" & Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','Web','Web') ", con)
                         com.Parameters.AddWithValue("@mobile", strarr(i))
                         com.Parameters.AddWithValue("@message", message)
                         com.ExecuteNonQuery()
                     Next
                 Else
-                    anono = FindNextANo("notsend")
-                    com = New SqlCommand("insert into notsend values (" & anono & ",@mobile,@message,'" & Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','Web','Web') ", con)
+                    autono = FindNextANo("notsend")
+                    com = New SqlCommand("insert into notsend values (" & autono & ",@mobile,@message,'" & Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','Web','Web') ", con)
                     com.Parameters.AddWithValue("@mobile", mobstr)
                     com.Parameters.AddWithValue("@message", message)
                     com.ExecuteNonQuery()
@@ -768,25 +768,25 @@ Module MainModule
     Public Sub AutoCompleteCombo(ByVal sender As Object)
         Dim _combo As ComboBox = DirectCast(sender, ComboBox)
         Dim i As Integer
-        Dim true_Renamed As Boolean
+        Dim matched As Boolean
         Dim s As String = _combo.Text
         Dim pos As Integer = _combo.SelectionStart
         ' A caret at the start leaves nothing to match, and returning here also keeps pos - 1
         ' below from going negative.
         If pos = 0 Then Return
-        true_Renamed = False
+        matched = False
         For i = 0 To _combo.Items.Count - 1
             If UCase(Mid$(CType(_combo.Items(i), String), 1, pos)) _
                     = UCase(Mid$(s, 1, pos)) Then
                 _combo.Text = CType(_combo.Items(i), String)
                 _combo.SelectionStart = pos
-                true_Renamed = True
+                matched = True
                 Exit For
             End If
         Next i
         ' With no match, the character just before the caret is removed, so text that matches no
         ' item cannot be typed.
-        If Not true_Renamed Then
+        If Not matched Then
             _combo.Text = Mid$(s, 1, pos - 1) & Mid$(s, pos + 1)
             _combo.SelectionStart = pos - 1
         End If
