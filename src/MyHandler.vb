@@ -7,9 +7,7 @@ Public Class MyHandler
     Public Overrides Function Process(ByVal server As HttpServer, ByVal request As RedCorona.Net.HttpRequest, ByVal response As RedCorona.Net.HttpResponse) As Boolean
         Try
             Dim Msg(), recstr As String
-            Dim sTxt = request.Url
-            Dim Url = sTxt.Replace("?", "=")
-            recstr = Url.Replace("&", "=")
+            recstr = request.Url.Replace("?", "=").Replace("&", "=")
             Msg = recstr.Split("=")
 
             If Msg(0) = "" Then
@@ -21,22 +19,22 @@ Public Class MyHandler
                 ' The queue thread submits what queue mode put into ArrayListRequestQueue through the direct mode below.
                 If QueueHttpMessage = True AndAlso Threading.Thread.CurrentThread IsNot thrProcessQ Then
                     Dim GrName, uname, upass As String
-                    Dim cmd111, cmdgroup As SqlClient.SqlCommand
-                    Dim drp111, drpgroup As SqlClient.SqlDataReader
+                    Dim cmduser, cmdgroup As SqlClient.SqlCommand
+                    Dim drpuser, drpgroup As SqlClient.SqlDataReader
 
                     uname = request.Query("username")
                     upass = request.Query("password")
                     GrName = request.Query("group")
 
                     If GrName <> "" And GrName <> Nothing Then
-                        cmd111 = New SqlClient.SqlCommand("select CheckActive,Credit from UserManagement where UserName=@uname and UPassword=@upass ", con)
-                        cmd111.Parameters.AddWithValue("@uname", If(uname, ""))
-                        cmd111.Parameters.AddWithValue("@upass", If(upass, ""))
-                        drp111 = cmd111.ExecuteReader
-                        If drp111.Read Then
-                            If drp111.GetValue(0) = False Then
+                        cmduser = New SqlClient.SqlCommand("select CheckActive,Credit from UserManagement where UserName=@uname and UPassword=@upass ", con)
+                        cmduser.Parameters.AddWithValue("@uname", If(uname, ""))
+                        cmduser.Parameters.AddWithValue("@upass", If(upass, ""))
+                        drpuser = cmduser.ExecuteReader
+                        If drpuser.Read Then
+                            If drpuser.GetValue(0) = False Then
                                 response.Content = "User Deactivated"
-                            ElseIf drp111.GetValue(1) <= 0 Then
+                            ElseIf drpuser.GetValue(1) <= 0 Then
                                 response.Content = "Credit limit is over"
                             Else
 
@@ -59,18 +57,18 @@ Public Class MyHandler
                         Else
                             response.Content = "User Not Exist"
                         End If
-                        drp111.Close()
+                        drpuser.Close()
 
                     Else
 
-                        cmd111 = New SqlClient.SqlCommand("select CheckActive,Credit from UserManagement where UserName=@uname and UPassword=@upass ", con)
-                        cmd111.Parameters.AddWithValue("@uname", If(uname, ""))
-                        cmd111.Parameters.AddWithValue("@upass", If(upass, ""))
-                        drp111 = cmd111.ExecuteReader
-                        If drp111.Read Then
-                            If drp111.GetValue(0) = False Then
+                        cmduser = New SqlClient.SqlCommand("select CheckActive,Credit from UserManagement where UserName=@uname and UPassword=@upass ", con)
+                        cmduser.Parameters.AddWithValue("@uname", If(uname, ""))
+                        cmduser.Parameters.AddWithValue("@upass", If(upass, ""))
+                        drpuser = cmduser.ExecuteReader
+                        If drpuser.Read Then
+                            If drpuser.GetValue(0) = False Then
                                 response.Content = "User Deactivated"
-                            ElseIf drp111.GetValue(1) <= 0 Then
+                            ElseIf drpuser.GetValue(1) <= 0 Then
                                 response.Content = "Credit limit is over"
                             Else
                                 If request.ToString <> "" Then
@@ -81,7 +79,7 @@ Public Class MyHandler
                         Else
                             response.Content = "User Not Exist"
                         End If
-                        drp111.Close()
+                        drpuser.Close()
                     End If
 
                 Else
@@ -89,14 +87,14 @@ Public Class MyHandler
                     Dim GrName, uname, upass, mnum, msg1 As String
                     Dim mobPriority As String
                     Dim Scheme, Rcredit, tel As Integer
-                    Dim mbrks As Integer
-                    Dim Cql As String
-                    Dim cmd111, Cmd, chkreplycmd, cmdgroup, insertcmd As SqlClient.SqlCommand
-                    Dim drp111, Dr, drpgroup As SqlClient.SqlDataReader
+                    Dim credit As Integer
+                    Dim sql As String
+                    Dim cmduser, Cmd, chkreplycmd, cmdgroup, insertcmd As SqlClient.SqlCommand
+                    Dim drpuser, Dr, drpgroup As SqlClient.SqlDataReader
 
-                    Dim booo As String = ""
+                    Dim reply As String = ""
                     Dim ANo As Integer = -1
-                    Dim a2 As Integer = 0
+                    Dim usedCredit As Integer = 0
 
                     uname = request.Query("username")
                     upass = request.Query("password")
@@ -109,14 +107,14 @@ Public Class MyHandler
 
                     If GrName <> "" And GrName <> Nothing Then
 
-                        cmd111 = New SqlClient.SqlCommand("select CheckActive,Credit from UserManagement where UserName=@uname and UPassword=@upass ", con)
-                        cmd111.Parameters.AddWithValue("@uname", If(uname, ""))
-                        cmd111.Parameters.AddWithValue("@upass", If(upass, ""))
-                        drp111 = cmd111.ExecuteReader
-                        If drp111.Read Then
-                            If drp111.GetValue(0) = False Then
+                        cmduser = New SqlClient.SqlCommand("select CheckActive,Credit from UserManagement where UserName=@uname and UPassword=@upass ", con)
+                        cmduser.Parameters.AddWithValue("@uname", If(uname, ""))
+                        cmduser.Parameters.AddWithValue("@upass", If(upass, ""))
+                        drpuser = cmduser.ExecuteReader
+                        If drpuser.Read Then
+                            If drpuser.GetValue(0) = False Then
                                 response.Content = "User Deactivated"
-                            ElseIf drp111.GetValue(1) <= 0 Then
+                            ElseIf drpuser.GetValue(1) <= 0 Then
                                 response.Content = "Credit limit is over"
                             Else
 
@@ -128,10 +126,10 @@ Public Class MyHandler
                                     Cmd = New SqlClient.SqlCommand("select distinct(mobileno) from contactmaster where groupname in (@group) and [active]='True'", con)
                                     Cmd.Parameters.AddWithValue("@group", If(GrName, ""))
                                     Dr = Cmd.ExecuteReader
-                                    Dim ccc As String
+                                    Dim mobileno As String
                                     While Dr.Read
-                                        ccc = Dr(0)
-                                        GenerateSimple(ccc, msg1, 100)
+                                        mobileno = Dr(0)
+                                        GenerateSimple(mobileno, msg1, 100)
                                     End While
 
                                     response.Content = "Group message submitted successfully."
@@ -147,7 +145,7 @@ Public Class MyHandler
                             response.Content = "User Not Exist"
 
                         End If
-                        drp111.Close()
+                        drpuser.Close()
 
                     Else
 
@@ -210,81 +208,81 @@ Public Class MyHandler
                                         Else
                                             d = ar.Length
                                         End If
-                                        Dim icount1 As Integer = 1
-                                        Dim oocount As Integer = 1
+                                        Dim batchCount As Integer = 1
+                                        Dim batchNo As Integer = 1
                                         For i As Integer = 0 To d - 1
 
                                             If ThruInternet = True Then
 
-                                                Dim j As Integer
-                                                j = Math.Ceiling(d / MobileRequest)
+                                                Dim batches As Integer
+                                                batches = Math.Ceiling(d / MobileRequest)
                                                 If Scheme = 0 Then
                                                     If msg1.Length <= 160 Then
-                                                        a2 = a2 + 1
+                                                        usedCredit = usedCredit + 1
                                                     ElseIf msg1.Length > 160 And msg1.Length <= 304 Then
-                                                        a2 = a2 + 2
+                                                        usedCredit = usedCredit + 2
                                                     ElseIf msg1.Length > 304 And msg1.Length <= 456 Then
-                                                        a2 = a2 + 3
+                                                        usedCredit = usedCredit + 3
                                                     ElseIf msg1.Length > 456 And msg1.Length <= 608 Then
-                                                        a2 = a2 + 4
+                                                        usedCredit = usedCredit + 4
                                                     ElseIf msg1.Length > 608 And msg1.Length <= 760 Then
-                                                        a2 = a2 + 5
+                                                        usedCredit = usedCredit + 5
                                                     ElseIf msg1.Length > 760 And msg1.Length <= 912 Then
-                                                        a2 = a2 + 6
+                                                        usedCredit = usedCredit + 6
                                                     ElseIf msg1.Length > 912 And msg1.Length <= 1064 Then
-                                                        a2 = a2 + 7
+                                                        usedCredit = usedCredit + 7
                                                     ElseIf msg1.Length > 1064 And msg1.Length <= 1216 Then
-                                                        a2 = a2 + 8
+                                                        usedCredit = usedCredit + 8
                                                     ElseIf msg1.Length > 1216 And msg1.Length <= 1368 Then
-                                                        a2 = a2 + 9
+                                                        usedCredit = usedCredit + 9
                                                     ElseIf msg1.Length > 1368 And msg1.Length <= 1520 Then
-                                                        a2 = a2 + 10
+                                                        usedCredit = usedCredit + 10
                                                     ElseIf msg1.Length > 1520 And msg1.Length <= 1672 Then
-                                                        a2 = a2 + 11
+                                                        usedCredit = usedCredit + 11
                                                     ElseIf msg1.Length > 1672 And msg1.Length <= 1824 Then
-                                                        a2 = a2 + 12
+                                                        usedCredit = usedCredit + 12
                                                     ElseIf msg1.Length > 1824 And msg1.Length <= 1976 Then
-                                                        a2 = a2 + 13
+                                                        usedCredit = usedCredit + 13
                                                     ElseIf msg1.Length > 1976 And msg1.Length <= 2128 Then
-                                                        a2 = a2 + 14
+                                                        usedCredit = usedCredit + 14
                                                     ElseIf msg1.Length > 2128 And msg1.Length <= 2280 Then
-                                                        a2 = a2 + 15
+                                                        usedCredit = usedCredit + 15
                                                     ElseIf msg1.Length > 2280 And msg1.Length <= 2432 Then
-                                                        a2 = a2 + 16
+                                                        usedCredit = usedCredit + 16
                                                     End If
                                                 ElseIf Scheme = 8 Then
                                                     If msg1.Length <= 70 Then
-                                                        a2 = a2 + 1
+                                                        usedCredit = usedCredit + 1
                                                     ElseIf msg1.Length > 70 And msg1.Length <= 132 Then
-                                                        a2 = a2 + 2
+                                                        usedCredit = usedCredit + 2
                                                     ElseIf msg1.Length > 132 And msg1.Length <= 198 Then
-                                                        a2 = a2 + 3
+                                                        usedCredit = usedCredit + 3
                                                     ElseIf msg1.Length > 198 And msg1.Length <= 264 Then
-                                                        a2 = a2 + 4
+                                                        usedCredit = usedCredit + 4
                                                     ElseIf msg1.Length > 264 And msg1.Length <= 330 Then
-                                                        a2 = a2 + 5
+                                                        usedCredit = usedCredit + 5
                                                     ElseIf msg1.Length > 330 And msg1.Length <= 396 Then
-                                                        a2 = a2 + 6
+                                                        usedCredit = usedCredit + 6
                                                     ElseIf msg1.Length > 396 And msg1.Length <= 462 Then
-                                                        a2 = a2 + 7
+                                                        usedCredit = usedCredit + 7
                                                     ElseIf msg1.Length > 462 And msg1.Length <= 528 Then
-                                                        a2 = a2 + 8
+                                                        usedCredit = usedCredit + 8
                                                     ElseIf msg1.Length > 528 And msg1.Length <= 594 Then
-                                                        a2 = a2 + 9
+                                                        usedCredit = usedCredit + 9
                                                     ElseIf msg1.Length > 594 And msg1.Length <= 660 Then
-                                                        a2 = a2 + 10
+                                                        usedCredit = usedCredit + 10
                                                     ElseIf msg1.Length > 660 And msg1.Length <= 726 Then
-                                                        a2 = a2 + 11
+                                                        usedCredit = usedCredit + 11
                                                     ElseIf msg1.Length > 726 And msg1.Length <= 792 Then
-                                                        a2 = a2 + 12
+                                                        usedCredit = usedCredit + 12
                                                     ElseIf msg1.Length > 792 And msg1.Length <= 858 Then
-                                                        a2 = a2 + 13
+                                                        usedCredit = usedCredit + 13
                                                     ElseIf msg1.Length > 858 And msg1.Length <= 924 Then
-                                                        a2 = a2 + 14
+                                                        usedCredit = usedCredit + 14
                                                     ElseIf msg1.Length > 924 And msg1.Length <= 990 Then
-                                                        a2 = a2 + 15
+                                                        usedCredit = usedCredit + 15
                                                     ElseIf msg1.Length > 990 And msg1.Length <= 1056 Then
-                                                        a2 = a2 + 16
+                                                        usedCredit = usedCredit + 16
                                                     End If
                                                 End If
 
@@ -295,24 +293,24 @@ Public Class MyHandler
                                                     ar(i) = PrependCntryCode(ar(i))
                                                 End If
 
-                                                If icount1 = 1 Then
+                                                If batchCount = 1 Then
                                                     mnum = ar(i)
                                                 Else
                                                     mnum = mnum + "," + ar(i)
                                                 End If
-                                                If oocount = j Then
+                                                If batchNo = batches Then
                                                     If i = d - 1 Then
                                                         MakeWebRequest(mnum, msg1)
                                                     End If
                                                 Else
-                                                    If icount1 >= MobileRequest Then
+                                                    If batchCount >= MobileRequest Then
                                                         MakeWebRequest(mnum, msg1)
-                                                        icount1 = 0
+                                                        batchCount = 0
                                                         mnum = ""
-                                                        oocount = oocount + 1
+                                                        batchNo = batchNo + 1
                                                     End If
                                                 End If
-                                                icount1 = icount1 + 1
+                                                batchCount = batchCount + 1
                                             Else
                                                 Try
                                                     mnum = ar(i)
@@ -320,7 +318,7 @@ Public Class MyHandler
                                                         mnum = PrependCntryCode(mnum)
                                                     End If
                                                     ANo = FindNextANo("outbox")
-                                                    insertcmd = New SqlClient.SqlCommand("INSERT INTO Outbox VALUES(" & Val(ANo) & ",@mobileno,@message,'" & DateTime.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "',@channel,@priority,'pending'," & Val(Scheme) & ")", con)
+                                                    insertcmd = New SqlClient.SqlCommand("INSERT INTO Outbox VALUES(" & ANo & ",@mobileno,@message,'" & DateTime.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "',@channel,@priority,'pending'," & Scheme & ")", con)
                                                     insertcmd.Parameters.AddWithValue("@mobileno", If(mnum, ""))
                                                     insertcmd.Parameters.AddWithValue("@message", If(msg1, ""))
                                                     insertcmd.Parameters.AddWithValue("@channel", If(Channel, ""))
@@ -328,71 +326,71 @@ Public Class MyHandler
                                                     insertcmd.ExecuteNonQuery()
                                                     If Scheme = 0 Then
                                                         If msg1.Length <= 160 Then
-                                                            a2 = a2 + 1
+                                                            usedCredit = usedCredit + 1
                                                         ElseIf msg1.Length > 160 And msg1.Length <= 304 Then
-                                                            a2 = a2 + 2
+                                                            usedCredit = usedCredit + 2
                                                         ElseIf msg1.Length > 304 And msg1.Length <= 456 Then
-                                                            a2 = a2 + 3
+                                                            usedCredit = usedCredit + 3
                                                         ElseIf msg1.Length > 456 And msg1.Length <= 608 Then
-                                                            a2 = a2 + 4
+                                                            usedCredit = usedCredit + 4
                                                         ElseIf msg1.Length > 608 And msg1.Length <= 760 Then
-                                                            a2 = a2 + 5
+                                                            usedCredit = usedCredit + 5
                                                         ElseIf msg1.Length > 760 And msg1.Length <= 912 Then
-                                                            a2 = a2 + 6
+                                                            usedCredit = usedCredit + 6
                                                         ElseIf msg1.Length > 912 And msg1.Length <= 1064 Then
-                                                            a2 = a2 + 7
+                                                            usedCredit = usedCredit + 7
                                                         ElseIf msg1.Length > 1064 And msg1.Length <= 1216 Then
-                                                            a2 = a2 + 8
+                                                            usedCredit = usedCredit + 8
                                                         ElseIf msg1.Length > 1216 And msg1.Length <= 1368 Then
-                                                            a2 = a2 + 9
+                                                            usedCredit = usedCredit + 9
                                                         ElseIf msg1.Length > 1368 And msg1.Length <= 1520 Then
-                                                            a2 = a2 + 10
+                                                            usedCredit = usedCredit + 10
                                                         ElseIf msg1.Length > 1520 And msg1.Length <= 1672 Then
-                                                            a2 = a2 + 11
+                                                            usedCredit = usedCredit + 11
                                                         ElseIf msg1.Length > 1672 And msg1.Length <= 1824 Then
-                                                            a2 = a2 + 12
+                                                            usedCredit = usedCredit + 12
                                                         ElseIf msg1.Length > 1824 And msg1.Length <= 1976 Then
-                                                            a2 = a2 + 13
+                                                            usedCredit = usedCredit + 13
                                                         ElseIf msg1.Length > 1976 And msg1.Length <= 2128 Then
-                                                            a2 = a2 + 14
+                                                            usedCredit = usedCredit + 14
                                                         ElseIf msg1.Length > 2128 And msg1.Length <= 2280 Then
-                                                            a2 = a2 + 15
+                                                            usedCredit = usedCredit + 15
                                                         ElseIf msg1.Length > 2280 And msg1.Length <= 2432 Then
-                                                            a2 = a2 + 16
+                                                            usedCredit = usedCredit + 16
                                                         End If
                                                     ElseIf Scheme = 8 Then
                                                         If msg1.Length <= 70 Then
-                                                            a2 = a2 + 1
+                                                            usedCredit = usedCredit + 1
                                                         ElseIf msg1.Length > 70 And msg1.Length <= 132 Then
-                                                            a2 = a2 + 2
+                                                            usedCredit = usedCredit + 2
                                                         ElseIf msg1.Length > 132 And msg1.Length <= 198 Then
-                                                            a2 = a2 + 3
+                                                            usedCredit = usedCredit + 3
                                                         ElseIf msg1.Length > 198 And msg1.Length <= 264 Then
-                                                            a2 = a2 + 4
+                                                            usedCredit = usedCredit + 4
                                                         ElseIf msg1.Length > 264 And msg1.Length <= 330 Then
-                                                            a2 = a2 + 5
+                                                            usedCredit = usedCredit + 5
                                                         ElseIf msg1.Length > 330 And msg1.Length <= 396 Then
-                                                            a2 = a2 + 6
+                                                            usedCredit = usedCredit + 6
                                                         ElseIf msg1.Length > 396 And msg1.Length <= 462 Then
-                                                            a2 = a2 + 7
+                                                            usedCredit = usedCredit + 7
                                                         ElseIf msg1.Length > 462 And msg1.Length <= 528 Then
-                                                            a2 = a2 + 8
+                                                            usedCredit = usedCredit + 8
                                                         ElseIf msg1.Length > 528 And msg1.Length <= 594 Then
-                                                            a2 = a2 + 9
+                                                            usedCredit = usedCredit + 9
                                                         ElseIf msg1.Length > 594 And msg1.Length <= 660 Then
-                                                            a2 = a2 + 10
+                                                            usedCredit = usedCredit + 10
                                                         ElseIf msg1.Length > 660 And msg1.Length <= 726 Then
-                                                            a2 = a2 + 11
+                                                            usedCredit = usedCredit + 11
                                                         ElseIf msg1.Length > 726 And msg1.Length <= 792 Then
-                                                            a2 = a2 + 12
+                                                            usedCredit = usedCredit + 12
                                                         ElseIf msg1.Length > 792 And msg1.Length <= 858 Then
-                                                            a2 = a2 + 13
+                                                            usedCredit = usedCredit + 13
                                                         ElseIf msg1.Length > 858 And msg1.Length <= 924 Then
-                                                            a2 = a2 + 14
+                                                            usedCredit = usedCredit + 14
                                                         ElseIf msg1.Length > 924 And msg1.Length <= 990 Then
-                                                            a2 = a2 + 15
+                                                            usedCredit = usedCredit + 15
                                                         ElseIf msg1.Length > 990 And msg1.Length <= 1056 Then
-                                                            a2 = a2 + 16
+                                                            usedCredit = usedCredit + 16
                                                         End If
                                                     End If
                                                 Catch ex As Exception
@@ -411,71 +409,71 @@ Public Class MyHandler
                                             End If
                                             If Scheme = 0 Then
                                                 If msg1.Length <= 160 Then
-                                                    a2 = a2 + 1
+                                                    usedCredit = usedCredit + 1
                                                 ElseIf msg1.Length > 160 And msg1.Length <= 304 Then
-                                                    a2 = a2 + 2
+                                                    usedCredit = usedCredit + 2
                                                 ElseIf msg1.Length > 304 And msg1.Length <= 456 Then
-                                                    a2 = a2 + 3
+                                                    usedCredit = usedCredit + 3
                                                 ElseIf msg1.Length > 456 And msg1.Length <= 608 Then
-                                                    a2 = a2 + 4
+                                                    usedCredit = usedCredit + 4
                                                 ElseIf msg1.Length > 608 And msg1.Length <= 760 Then
-                                                    a2 = a2 + 5
+                                                    usedCredit = usedCredit + 5
                                                 ElseIf msg1.Length > 760 And msg1.Length <= 912 Then
-                                                    a2 = a2 + 6
+                                                    usedCredit = usedCredit + 6
                                                 ElseIf msg1.Length > 912 And msg1.Length <= 1064 Then
-                                                    a2 = a2 + 7
+                                                    usedCredit = usedCredit + 7
                                                 ElseIf msg1.Length > 1064 And msg1.Length <= 1216 Then
-                                                    a2 = a2 + 8
+                                                    usedCredit = usedCredit + 8
                                                 ElseIf msg1.Length > 1216 And msg1.Length <= 1368 Then
-                                                    a2 = a2 + 9
+                                                    usedCredit = usedCredit + 9
                                                 ElseIf msg1.Length > 1368 And msg1.Length <= 1520 Then
-                                                    a2 = a2 + 10
+                                                    usedCredit = usedCredit + 10
                                                 ElseIf msg1.Length > 1520 And msg1.Length <= 1672 Then
-                                                    a2 = a2 + 11
+                                                    usedCredit = usedCredit + 11
                                                 ElseIf msg1.Length > 1672 And msg1.Length <= 1824 Then
-                                                    a2 = a2 + 12
+                                                    usedCredit = usedCredit + 12
                                                 ElseIf msg1.Length > 1824 And msg1.Length <= 1976 Then
-                                                    a2 = a2 + 13
+                                                    usedCredit = usedCredit + 13
                                                 ElseIf msg1.Length > 1976 And msg1.Length <= 2128 Then
-                                                    a2 = a2 + 14
+                                                    usedCredit = usedCredit + 14
                                                 ElseIf msg1.Length > 2128 And msg1.Length <= 2280 Then
-                                                    a2 = a2 + 15
+                                                    usedCredit = usedCredit + 15
                                                 ElseIf msg1.Length > 2280 And msg1.Length <= 2432 Then
-                                                    a2 = a2 + 16
+                                                    usedCredit = usedCredit + 16
                                                 End If
                                             ElseIf Scheme = 8 Then
                                                 If msg1.Length <= 70 Then
-                                                    a2 = a2 + 1
+                                                    usedCredit = usedCredit + 1
                                                 ElseIf msg1.Length > 70 And msg1.Length <= 132 Then
-                                                    a2 = a2 + 2
+                                                    usedCredit = usedCredit + 2
                                                 ElseIf msg1.Length > 132 And msg1.Length <= 198 Then
-                                                    a2 = a2 + 3
+                                                    usedCredit = usedCredit + 3
                                                 ElseIf msg1.Length > 198 And msg1.Length <= 264 Then
-                                                    a2 = a2 + 4
+                                                    usedCredit = usedCredit + 4
                                                 ElseIf msg1.Length > 264 And msg1.Length <= 330 Then
-                                                    a2 = a2 + 5
+                                                    usedCredit = usedCredit + 5
                                                 ElseIf msg1.Length > 330 And msg1.Length <= 396 Then
-                                                    a2 = a2 + 6
+                                                    usedCredit = usedCredit + 6
                                                 ElseIf msg1.Length > 396 And msg1.Length <= 462 Then
-                                                    a2 = a2 + 7
+                                                    usedCredit = usedCredit + 7
                                                 ElseIf msg1.Length > 462 And msg1.Length <= 528 Then
-                                                    a2 = a2 + 8
+                                                    usedCredit = usedCredit + 8
                                                 ElseIf msg1.Length > 528 And msg1.Length <= 594 Then
-                                                    a2 = a2 + 9
+                                                    usedCredit = usedCredit + 9
                                                 ElseIf msg1.Length > 594 And msg1.Length <= 660 Then
-                                                    a2 = a2 + 10
+                                                    usedCredit = usedCredit + 10
                                                 ElseIf msg1.Length > 660 And msg1.Length <= 726 Then
-                                                    a2 = a2 + 11
+                                                    usedCredit = usedCredit + 11
                                                 ElseIf msg1.Length > 726 And msg1.Length <= 792 Then
-                                                    a2 = a2 + 12
+                                                    usedCredit = usedCredit + 12
                                                 ElseIf msg1.Length > 792 And msg1.Length <= 858 Then
-                                                    a2 = a2 + 13
+                                                    usedCredit = usedCredit + 13
                                                 ElseIf msg1.Length > 858 And msg1.Length <= 924 Then
-                                                    a2 = a2 + 14
+                                                    usedCredit = usedCredit + 14
                                                 ElseIf msg1.Length > 924 And msg1.Length <= 990 Then
-                                                    a2 = a2 + 15
+                                                    usedCredit = usedCredit + 15
                                                 ElseIf msg1.Length > 990 And msg1.Length <= 1056 Then
-                                                    a2 = a2 + 16
+                                                    usedCredit = usedCredit + 16
                                                 End If
                                             End If
 
@@ -492,7 +490,7 @@ Public Class MyHandler
                                                 End If
 
                                                 ANo = FindNextANo("outbox")
-                                                insertcmd = New SqlClient.SqlCommand("INSERT INTO Outbox VALUES(" & Val(ANo) & ",@mobileno,@message,'" & DateTime.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "',@channel,@priority,'pending'," & Val(Scheme) & ")", con)
+                                                insertcmd = New SqlClient.SqlCommand("INSERT INTO Outbox VALUES(" & ANo & ",@mobileno,@message,'" & DateTime.Now.ToString("MM/dd/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "',@channel,@priority,'pending'," & Scheme & ")", con)
                                                 insertcmd.Parameters.AddWithValue("@mobileno", If(mnum, ""))
                                                 insertcmd.Parameters.AddWithValue("@message", If(msg1, ""))
                                                 insertcmd.Parameters.AddWithValue("@channel", If(Channel, ""))
@@ -500,71 +498,71 @@ Public Class MyHandler
                                                 insertcmd.ExecuteNonQuery()
                                                 If Scheme = 0 Then
                                                     If msg1.Length <= 160 Then
-                                                        a2 = a2 + 1
+                                                        usedCredit = usedCredit + 1
                                                     ElseIf msg1.Length > 160 And msg1.Length <= 304 Then
-                                                        a2 = a2 + 2
+                                                        usedCredit = usedCredit + 2
                                                     ElseIf msg1.Length > 304 And msg1.Length <= 456 Then
-                                                        a2 = a2 + 3
+                                                        usedCredit = usedCredit + 3
                                                     ElseIf msg1.Length > 456 And msg1.Length <= 608 Then
-                                                        a2 = a2 + 4
+                                                        usedCredit = usedCredit + 4
                                                     ElseIf msg1.Length > 608 And msg1.Length <= 760 Then
-                                                        a2 = a2 + 5
+                                                        usedCredit = usedCredit + 5
                                                     ElseIf msg1.Length > 760 And msg1.Length <= 912 Then
-                                                        a2 = a2 + 6
+                                                        usedCredit = usedCredit + 6
                                                     ElseIf msg1.Length > 912 And msg1.Length <= 1064 Then
-                                                        a2 = a2 + 7
+                                                        usedCredit = usedCredit + 7
                                                     ElseIf msg1.Length > 1064 And msg1.Length <= 1216 Then
-                                                        a2 = a2 + 8
+                                                        usedCredit = usedCredit + 8
                                                     ElseIf msg1.Length > 1216 And msg1.Length <= 1368 Then
-                                                        a2 = a2 + 9
+                                                        usedCredit = usedCredit + 9
                                                     ElseIf msg1.Length > 1368 And msg1.Length <= 1520 Then
-                                                        a2 = a2 + 10
+                                                        usedCredit = usedCredit + 10
                                                     ElseIf msg1.Length > 1520 And msg1.Length <= 1672 Then
-                                                        a2 = a2 + 11
+                                                        usedCredit = usedCredit + 11
                                                     ElseIf msg1.Length > 1672 And msg1.Length <= 1824 Then
-                                                        a2 = a2 + 12
+                                                        usedCredit = usedCredit + 12
                                                     ElseIf msg1.Length > 1824 And msg1.Length <= 1976 Then
-                                                        a2 = a2 + 13
+                                                        usedCredit = usedCredit + 13
                                                     ElseIf msg1.Length > 1976 And msg1.Length <= 2128 Then
-                                                        a2 = a2 + 14
+                                                        usedCredit = usedCredit + 14
                                                     ElseIf msg1.Length > 2128 And msg1.Length <= 2280 Then
-                                                        a2 = a2 + 15
+                                                        usedCredit = usedCredit + 15
                                                     ElseIf msg1.Length > 2280 And msg1.Length <= 2432 Then
-                                                        a2 = a2 + 16
+                                                        usedCredit = usedCredit + 16
                                                     End If
                                                 ElseIf Scheme = 8 Then
                                                     If msg1.Length <= 70 Then
-                                                        a2 = a2 + 1
+                                                        usedCredit = usedCredit + 1
                                                     ElseIf msg1.Length > 70 And msg1.Length <= 132 Then
-                                                        a2 = a2 + 2
+                                                        usedCredit = usedCredit + 2
                                                     ElseIf msg1.Length > 132 And msg1.Length <= 198 Then
-                                                        a2 = a2 + 3
+                                                        usedCredit = usedCredit + 3
                                                     ElseIf msg1.Length > 198 And msg1.Length <= 264 Then
-                                                        a2 = a2 + 4
+                                                        usedCredit = usedCredit + 4
                                                     ElseIf msg1.Length > 264 And msg1.Length <= 330 Then
-                                                        a2 = a2 + 5
+                                                        usedCredit = usedCredit + 5
                                                     ElseIf msg1.Length > 330 And msg1.Length <= 396 Then
-                                                        a2 = a2 + 6
+                                                        usedCredit = usedCredit + 6
                                                     ElseIf msg1.Length > 396 And msg1.Length <= 462 Then
-                                                        a2 = a2 + 7
+                                                        usedCredit = usedCredit + 7
                                                     ElseIf msg1.Length > 462 And msg1.Length <= 528 Then
-                                                        a2 = a2 + 8
+                                                        usedCredit = usedCredit + 8
                                                     ElseIf msg1.Length > 528 And msg1.Length <= 594 Then
-                                                        a2 = a2 + 9
+                                                        usedCredit = usedCredit + 9
                                                     ElseIf msg1.Length > 594 And msg1.Length <= 660 Then
-                                                        a2 = a2 + 10
+                                                        usedCredit = usedCredit + 10
                                                     ElseIf msg1.Length > 660 And msg1.Length <= 726 Then
-                                                        a2 = a2 + 11
+                                                        usedCredit = usedCredit + 11
                                                     ElseIf msg1.Length > 726 And msg1.Length <= 792 Then
-                                                        a2 = a2 + 12
+                                                        usedCredit = usedCredit + 12
                                                     ElseIf msg1.Length > 792 And msg1.Length <= 858 Then
-                                                        a2 = a2 + 13
+                                                        usedCredit = usedCredit + 13
                                                     ElseIf msg1.Length > 858 And msg1.Length <= 924 Then
-                                                        a2 = a2 + 14
+                                                        usedCredit = usedCredit + 14
                                                     ElseIf msg1.Length > 924 And msg1.Length <= 990 Then
-                                                        a2 = a2 + 15
+                                                        usedCredit = usedCredit + 15
                                                     ElseIf msg1.Length > 990 And msg1.Length <= 1056 Then
-                                                        a2 = a2 + 16
+                                                        usedCredit = usedCredit + 16
                                                     End If
                                                 End If
                                             Catch ex As Exception
@@ -575,9 +573,9 @@ Public Class MyHandler
 
 
                                     End If
-                                    mbrks = Dr.GetValue(3)
-                                    Cql = "UPDATE UserManagement SET Credit='" & Val(mbrks - a2) & "' WHERE UserName=@uname"
-                                    Cmd = New SqlClient.SqlCommand(Cql, con)
+                                    credit = Dr.GetValue(3)
+                                    sql = "UPDATE UserManagement SET Credit='" & (credit - usedCredit) & "' WHERE UserName=@uname"
+                                    Cmd = New SqlClient.SqlCommand(sql, con)
                                     Cmd.Parameters.AddWithValue("@uname", If(uname, ""))
                                     Cmd.ExecuteNonQuery()
                                     response.Content = "Submitted Successfully..."
@@ -595,7 +593,7 @@ Public Class MyHandler
                             If Dr.Read Then
                                 If Dr.GetValue(0) = uname And Dr.GetValue(1) = upass Then
                                     If Not Dr.GetValue(2) > Now.ToShortDateString Then
-                                        booo = "Your Validity is Expired"
+                                        reply = "Your Validity is Expired"
 
                                         chkreplycmd = New SqlClient.SqlCommand("Update UserManagement SET CheckActive='False' WHERE UserName=@uname", con)
                                         chkreplycmd.Parameters.AddWithValue("@uname", If(uname, ""))
@@ -605,7 +603,7 @@ Public Class MyHandler
 
                                     End If
                                     If Not Dr.GetValue(3) > 0 Then
-                                        booo = "Your SMS Credit Is 0"
+                                        reply = "Your SMS Credit Is 0"
 
                                         chkreplycmd = New SqlClient.SqlCommand("Update UserManagement SET CheckActive='False' WHERE UserName=@uname", con)
                                         chkreplycmd.Parameters.AddWithValue("@uname", If(uname, ""))
@@ -613,7 +611,7 @@ Public Class MyHandler
                                         chkreplycmd.Dispose()
 
                                     End If
-                                    response.Content = booo
+                                    response.Content = reply
                                 End If
                             Else
                                 response.Content = "Username and Password not Valid"
