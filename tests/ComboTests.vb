@@ -1,6 +1,6 @@
 Imports PribeZo.MainModule
 
-' Job 10: AutoCompleteCombo completes the typed text to the first item that starts with it.
+' AutoCompleteCombo completes the typed text to the first item that starts with it.
 Public Class ComboTests
     Private Function Combo(ByVal text As String) As ComboBox
         Dim box As New ComboBox()

@@ -1,7 +1,7 @@
 Imports System.Data
 Imports PribeZo.MainModule
 
-' Job 1's connection, job 2's counts and FindNextANo, against the SQL Server stand-in.
+' The connection from ConSettings.txt, the main window's counts and FindNextANo, against the SQL Server stand-in.
 Public Class DatabaseTests
     Public Sub New()
         Database.Start()

@@ -1,7 +1,7 @@
 Imports System.Net
 Imports PribeZo.MainModule
 
-' Jobs 3 to 8: the HTTP API as the program starts it, a real HttpServer with a MyHandler on loopback,
+' The HTTP API as the program starts it, a real HttpServer with a MyHandler on loopback,
 ' over the SQL Server stand-in.
 Public Class HttpApiTests
     Private Shared apiPort As Integer

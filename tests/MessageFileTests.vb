@@ -1,7 +1,7 @@
 Imports System.IO
 Imports PribeZo.MainModule
 
-' Job 9: GenerateSMS writes a message into numbered files with the footer of an unregistered copy.
+' GenerateSMS writes a message into numbered files with the footer of an unregistered copy.
 Public Class MessageFileTests
     Private Const Footer As String = " Powered by www.smsvendor.example"
     Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()) & Path.DirectorySeparatorChar

@@ -1,6 +1,6 @@
 Imports PribeZo.MainModule
 
-' The number and text rules that the jobs rest on.
+' The number and text rules that sending rests on.
 Public Class RuleTests
     <Fact>
     Public Sub Add91KeepsTheLastTenDigits()
